@@ -63,7 +63,7 @@ Public Class Form1
                                                 "VB6ES.DLL", "VB6STKIT.DLL", "wininet.dll", "WINSKES.DLL"}
     Private ReadOnly listaDescargaLib As New List(Of String)
     Dim OutputFilePath As String 'define where to save file from the WebClient to. Class-level variable to use in Sub bWorker_RunWorkerCompleted
-    Dim shObj = Activator.CreateInstance(Type.GetTypeFromProgID("Shell.Application")) 'winzip with shell
+    Dim shObj = CreateObject("Shell.Application") 'winzip with shell
     Dim DirPath As String = Space(255)
     Dim Result As Integer = GetSystemWow64Directory(DirPath, DirPath.Length) 'winzip
     Dim DoubleBytes As Double
@@ -149,7 +149,7 @@ Public Class Form1
                 MsgBox("No hay conexión a internet, el sistema no funcionará correctamente y es posible que se tarde en abrir o que se cierre", MsgBoxStyle.Critical, "Problemas de Conexión")
             End If
             'Carga versión de SynoNor en el menú
-            lblVersion.Text = "v" + Me.ProductVersion
+            lblVersion.Text = "v" + Application.ProductVersion
             AjustarBarraInferior()
             'Proceso a matar si existe instancia abierta
             Proceso = "synonor"
@@ -167,7 +167,7 @@ Public Class Form1
             Me.Show()
             CheckForIllegalCrossThreadCalls = False
             If Result <> 0 Then
-                sysFolderPath = Replace$(DirPath.ToString, Chr$(0), "")  'winzip
+                sysFolderPath = Replace$(DirPath.ToString, Chr(0), "")  'winzip
                 sysFolderPath = Trim(sysFolderPath)
             End If
             If Not CarpetaBase Then
