@@ -771,9 +771,9 @@ Public Class Form1
         Try
             Dim rutaAnyDesk = SoporteSynonor.BuscarAnyDesk()
             If rutaAnyDesk Is Nothing Then
-                If MessageBox.Show("No se ha encontrado AnyDesk. ¿Desea abrir el navegador para descargar HVRremoto-AnyDesk.exe?",
+                If MessageBox.Show("No se ha encontrado AnyDesk. ¿Desea abrir el navegador para descargar TorveBex-AnyDesk.exe?",
                                   "Descargar AnyDesk", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
-                    Process.Start(New ProcessStartInfo("https://get.anydesk.com/YOUR_CLIENT_ID/HVRremoto-AnyDesk.exe") With {.UseShellExecute = True})
+                    Process.Start(New ProcessStartInfo(SoporteSynonor.AnyDeskUrl) With {.UseShellExecute = True})
                 End If
                 Exit Sub
             End If
