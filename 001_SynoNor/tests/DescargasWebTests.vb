@@ -1,20 +1,30 @@
 Imports System.IO
 
 ''' <summary>
-''' DescargasWeb against the stand-in download server.
+''' A new folder of its own for each test, removed after it.
 ''' </summary>
-Public Class DescargasWebTests
+Public MustInherit Class CarpetaTemporal
     Implements IDisposable
 
-    Private ReadOnly carpeta As String = Path.Combine(Path.GetTempPath(), "synonor-descargas-" & Guid.NewGuid().ToString("N"))
+    Protected ReadOnly carpeta As String = Path.Combine(Path.GetTempPath(), "synonor-pruebas-" & Guid.NewGuid().ToString("N"))
 
-    Public Sub New()
+    Protected Sub New()
         Directory.CreateDirectory(carpeta)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Directory.Delete(carpeta, True)
     End Sub
+End Class
+
+''' <summary>
+''' DescargasWeb against the stand-in download server.
+''' </summary>
+Public Class DescargasWebTests
+    Inherits CarpetaTemporal
+
+    Private ReadOnly destino As String = Path.Combine(carpeta, "HVRcontab.exe")
+    Private ReadOnly respaldo As String = Path.Combine(carpeta, "versiones_anteriores", "HVRcontab.exe.bak")
 
     <Fact>
     Public Sub ConsultarDaFechaYTamanoONothingSiNoExiste()
@@ -27,8 +37,6 @@ Public Class DescargasWebTests
 
     <Fact>
     Public Sub DescargarInformaElAvanceYGuardaElAnteriorEnElRespaldo()
-        Dim destino = Path.Combine(carpeta, "HVRcontab.exe")
-        Dim respaldo = Path.Combine(carpeta, "versiones_anteriores", "HVRcontab.exe.bak")
         File.WriteAllText(destino, "anterior")
         Dim avance As New List(Of Integer)
         Assert.True(DescargasWeb.Descargar("HVRcontab\HVRcontab.exe", destino, respaldo, Function() False, Sub(p) avance.Add(p)))
@@ -39,8 +47,6 @@ Public Class DescargasWebTests
 
     <Fact>
     Public Sub DescargaCanceladaOFallidaConservaElInstalado()
-        Dim destino = Path.Combine(carpeta, "HVRcontab.exe")
-        Dim respaldo = Path.Combine(carpeta, "versiones_anteriores", "HVRcontab.exe.bak")
         File.WriteAllText(destino, "instalado")
         Dim consultas = 0
         Assert.False(DescargasWeb.Descargar("HVRcontab\HVRcontab.exe", destino, respaldo, Function()

@@ -79,7 +79,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub AbrirModuloRenuevaLaConexionDescargaElModuloYLoInicia()
+    Public Sub AbrirModuloDesdeElBotonOLaBandejaRenuevaLaConexionDescargaElModuloYLoInicia()
         Dim conexion = Path.Combine(instalacion.Hvrsys, "datausr", "SynoNor.dat")
         File.SetLastWriteTimeUtc(conexion, New Date(2000, 1, 1))
         Using menu = instalacion.Iniciar()
@@ -87,17 +87,24 @@ Public Class Form1Tests
             Dim modulo = Path.Combine(instalacion.Hvrsys, "Programa", "HVRcontab.exe")
             Assert.True(File.Exists(modulo))
             Assert.True(File.GetLastWriteTimeUtc(conexion) > New Date(2001, 1, 1))
-            Dim procesos() As Process = {}
-            For intento = 1 To 100
-                procesos = Process.GetProcessesByName("HVRcontab")
-                If procesos.Length > 0 Then Exit For
-                Threading.Thread.Sleep(100)
-            Next
-            Assert.NotEmpty(procesos)
-            For Each proceso In procesos
-                proceso.Kill()
-            Next
+            CerrarAlIniciarse("HVRcontab")
+            menu.HVRventasToolStripMenuItem.PerformClick()
+            Assert.True(File.Exists(Path.Combine(instalacion.Hvrsys, "Programa", "HVRpos.exe")))
+            CerrarAlIniciarse("HVRpos")
         End Using
+    End Sub
+
+    Private Shared Sub CerrarAlIniciarse(nombre As String)
+        Dim procesos() As Process = {}
+        For intento = 1 To 100
+            procesos = Process.GetProcessesByName(nombre)
+            If procesos.Length > 0 Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.NotEmpty(procesos)
+        For Each proceso In procesos
+            proceso.Kill()
+        Next
     End Sub
 
     <Fact>

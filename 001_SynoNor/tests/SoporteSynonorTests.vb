@@ -4,17 +4,7 @@ Imports System.IO
 ''' The rules of Reparar OCX and of the AnyDesk search.
 ''' </summary>
 Public Class SoporteSynonorTests
-    Implements IDisposable
-
-    Private ReadOnly carpeta As String = Path.Combine(Path.GetTempPath(), "synonor-soporte-" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(carpeta)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(carpeta, True)
-    End Sub
+    Inherits CarpetaTemporal
 
     ''' <summary>
     ''' A DLL image with one section at RVA 0x1000 (file offset 0x200) holding the export
