@@ -6,7 +6,7 @@ Imports System.IO
 Public MustInherit Class CarpetaTemporal
     Implements IDisposable
 
-    Protected ReadOnly carpeta As String = Path.Combine(Path.GetTempPath(), "synonor-pruebas-" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly Carpeta As String = Path.Combine(Path.GetTempPath(), "synonor-pruebas-" & Guid.NewGuid().ToString("N"))
 
     Protected Sub New()
         Directory.CreateDirectory(carpeta)

@@ -8,22 +8,21 @@ Imports System.IO
 ''' server's.
 ''' </summary>
 Public Class Instalacion
-    Implements IDisposable
+    Inherits CarpetaTemporal
 
-    Public ReadOnly Raiz As String = Path.Combine(Path.GetTempPath(), "synonor-pruebas-" & Guid.NewGuid().ToString("N"))
-    Public ReadOnly Hvrsys As String = Path.Combine(Raiz, "hvrsys")
+    Public ReadOnly Hvrsys As String = Path.Combine(Carpeta, "hvrsys")
 
     Public Sub New()
-        Directory.CreateDirectory(Path.Combine(Raiz, "Windows", "System32"))
-        File.WriteAllText(Path.Combine(Raiz, "Windows", "System32", "COMCAT.DLL"), "nueva")
-        File.WriteAllText(Path.Combine(Raiz, "Windows", "System32", "urlmon.dll"), "antigua")
-        File.SetLastWriteTimeUtc(Path.Combine(Raiz, "Windows", "System32", "urlmon.dll"), New Date(2000, 1, 1))
+        Directory.CreateDirectory(Path.Combine(Carpeta, "Windows", "System32"))
+        File.WriteAllText(Path.Combine(Carpeta, "Windows", "System32", "COMCAT.DLL"), "nueva")
+        File.WriteAllText(Path.Combine(Carpeta, "Windows", "System32", "urlmon.dll"), "antigua")
+        File.SetLastWriteTimeUtc(Path.Combine(Carpeta, "Windows", "System32", "urlmon.dll"), New Date(2000, 1, 1))
         Iniciar().Dispose()
     End Sub
 
     Public Function Iniciar() As Form1
-        Environment.SetEnvironmentVariable("SystemDrive", Raiz)
-        Environment.SetEnvironmentVariable("Windir", Path.Combine(Raiz, "Windows"))
+        Environment.SetEnvironmentVariable("SystemDrive", Carpeta)
+        Environment.SetEnvironmentVariable("Windir", Path.Combine(Carpeta, "Windows"))
         ' As on the program's UI thread, the workers' events come back through the message loop.
         Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         Dim menu As New Form1()
@@ -31,10 +30,6 @@ Public Class Instalacion
         Application.DoEvents()
         Return menu
     End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(Raiz, True)
-    End Sub
 End Class
 
 Public Class Form1Tests
@@ -60,7 +55,7 @@ Public Class Form1Tests
         Assert.False(File.Exists(Path.Combine(libreria, "COMCAT.DLL")))
         Dim registro = File.ReadAllText(Path.Combine(libreria, "registraLibs.bat"), Text.Encoding.GetEncoding(1252))
         Assert.Contains("echo Registrando Librerías", registro)
-        Assert.Contains("""" & Path.Combine(instalacion.Raiz, "Windows") & "\System32\regsvr32.exe"" /s """ & instalacion.Raiz & "\hvrsys\Libreria\urlmon.dll""", registro)
+        Assert.Contains("""" & Path.Combine(instalacion.Carpeta, "Windows") & "\System32\regsvr32.exe"" /s """ & instalacion.Carpeta & "\hvrsys\Libreria\urlmon.dll""", registro)
         Assert.DoesNotContain("COMCAT.DLL", registro)
     End Sub
 
