@@ -7,11 +7,11 @@
 - api.soporte-remoto.example: the white-list service, which registers a passport of the setting
   SYNONOR_PASAPORTES (separated by commas) and refuses any other.
 Each file is written when it is missing or its content differs, so that an unchanged file keeps
-its date; version.xml is made at each start for the package that is served,
-with the version of the setting SYNONOR_VERSION.
+its date; version.xml is made for the package that is served, with the version of the setting
+SYNONOR_VERSION.
 Use: servidor.py FOLDER MODULE_EXE PACKAGE
 """
-import datetime, hashlib, http.server, io, ipaddress, json, os, shutil, ssl, struct, sys, zipfile
+import datetime, hashlib, http.server, io, ipaddress, json, os, ssl, struct, sys, zipfile
 
 BASE = ["datausr", "Formatos", "Imagenes", "mail", "Programa", "Salida", "Temp", "Util"]
 LIBRERIAS = ["ADODCES.DLL", "ASYCFILT.DLL", "CMCTLES.DLL", "CMDLGES.DLL", "COMCAT.DLL", "COMCTL32.OCX",
@@ -24,6 +24,8 @@ MODULOS = ["HVRcontab/HVRcontab.exe", "HVRsueldos/HVRsueldos.exe", "EVDELIAVenta
            "HVRaba/HVRaba.exe", "HVRstock/HVRstock.exe", "HVRdocumentos/HVRdocumentos.exe"]
 CONEXION = "[Conexion]\r\nServidor=127.0.0.1\r\nBase=hvrsys\r\n"
 ACTUALIZACIONES = "actualizaciones/versiones/original"
+IP_PUBLICA = os.environ.get("SYNONOR_IP_PUBLICA", "203.0.113.45")
+PASAPORTES = [p.strip().upper() for p in os.environ.get("SYNONOR_PASAPORTES", "AB123456").split(",")]
 
 
 def pe(nombre, exportaciones):
@@ -87,13 +89,12 @@ def preparar(carpeta, modulo, paquete):
             z.writestr(zipfile.ZipInfo(nombre, (2024, 1, 1, 0, 0, 0)), CONEXION if nombre.endswith(".dat") else b"")
     escribir("HVRbase/hvrsys.zip", zip.getvalue())
     version = os.environ.get("SYNONOR_VERSION", "1.1.5.0")
-    os.makedirs(os.path.join(archivos, ACTUALIZACIONES), exist_ok=True)
     msi = "SynoNor-%s.msi" % version
-    shutil.copyfile(paquete, os.path.join(archivos, ACTUALIZACIONES, msi))
     with open(paquete, "rb") as f:
-        huella = hashlib.sha256(f.read()).hexdigest()
-    with open(os.path.join(archivos, ACTUALIZACIONES, "version.xml"), "w") as f:
-        f.write('<?xml version="1.0" encoding="utf-8"?>\n<synonor version="%s" url="%s" sha256="%s"/>\n' % (version, msi, huella))
+        contenido = f.read()
+    escribir(ACTUALIZACIONES + "/" + msi, contenido)
+    escribir(ACTUALIZACIONES + "/version.xml", ('<?xml version="1.0" encoding="utf-8"?>\n<synonor version="%s" url="%s" sha256="%s"/>\n'
+                                               % (version, msi, hashlib.sha256(contenido).hexdigest())).encode())
 
 
 class Servidor(http.server.SimpleHTTPRequestHandler):
@@ -111,7 +112,7 @@ class Servidor(http.server.SimpleHTTPRequestHandler):
 
     def do_GET(self):
         if self.host() == "api.ipify.org" and self.path == "/":
-            return self.responder(200, os.environ.get("SYNONOR_IP_PUBLICA", "203.0.113.45"), "text/plain")
+            return self.responder(200, IP_PUBLICA, "text/plain")
         if self.host() == "updates.example" and self.path.startswith("/files/"):
             return super().do_GET()
         self.responder(404, "No encontrado", "text/plain")
@@ -128,11 +129,9 @@ class Servidor(http.server.SimpleHTTPRequestHandler):
             pasaporte = json.loads(self.rfile.read(int(self.headers.get("Content-Length", 0))))["pasaporte"]
         except (ValueError, KeyError, TypeError):
             return self.responder(400, json.dumps({"ok": False, "code": "SOLICITUD_INVALIDA", "message": "La solicitud no es válida."}), "application/json")
-        lista = [p.strip().upper() for p in os.environ.get("SYNONOR_PASAPORTES", "AB123456").split(",")]
-        if pasaporte not in lista:
+        if pasaporte not in PASAPORTES:
             return self.responder(403, json.dumps({"ok": False, "code": "PASAPORTE_NO_HABILITADO", "message": "El Pasaporte " + pasaporte + " no está habilitado para la lista blanca."}), "application/json")
-        ip = os.environ.get("SYNONOR_IP_PUBLICA", "203.0.113.45")
-        data = {"pasaporte": pasaporte, "ip_publica": ip, "ip_rango": str(ipaddress.ip_network(ip + "/24", strict=False)),
+        data = {"pasaporte": pasaporte, "ip_publica": IP_PUBLICA, "ip_rango": str(ipaddress.ip_network(IP_PUBLICA + "/24", strict=False)),
                 "ip_srv_destino": "127.0.0.1", "estado": 0, "fecha_web": datetime.datetime.now().strftime("%Y-%m-%d %H:%M:%S")}
         self.responder(200, json.dumps({"ok": True, "data": data}), "application/json")
 
