@@ -158,6 +158,7 @@ Public Class Form1
                 MsgBox("De detectó otro proceso de SynoNor en ejecución" + vbCrLf + "El menú se reiniciará", vbOKOnly, "Aviso de SynoNor")
                 KillAppWindow(Proceso)
                 Application.Restart()
+                Exit Sub
             End If
 
             'Posición donde desplegar menú
@@ -471,8 +472,9 @@ Public Class Form1
 
         Try
             Dim localByName As Process() = Process.GetProcessesByName(proceso)
-            localByName(0).Kill()
-            localByName(0).WaitForExit()
+            For Each proc In localByName
+                If proc.Id <> Process.GetCurrentProcess().Id Then proc.Kill() : proc.WaitForExit()
+            Next
         Catch ex As Exception
         End Try
 
@@ -557,7 +559,7 @@ Public Class Form1
             open.Start()
             habilitaBtns()
         Catch ex As Exception
-            Console.WriteLine(ex.ToString())
+            MessageBox.Show("No se pudo abrir el módulo " & modulo & ": " & ex.Message, "Abrir módulo", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 #End Region
@@ -696,6 +698,10 @@ Public Class Form1
     Private Sub SalirToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles SalirToolStripMenuItem.Click
         If solicitudListaBlancaEnCurso Then
             MessageBox.Show("Termine o cierre la ventana de lista blanca antes de salir de SynoNor.", "Lista blanca")
+            Exit Sub
+        End If
+        If reparandoLibrerias Then
+            MessageBox.Show("Espere a que termine la reparación de librerías antes de cerrar SynoNor.", "Reparar OCX")
             Exit Sub
         End If
         NotifyIcon1.Visible = False

@@ -73,7 +73,9 @@ Module Program
                     End Try
                 End Using
             Next
-            Using installerStream As Stream = File.OpenRead(installerPath)
+            ' The package stays open, shared for reading only, until the installer ends, so
+            ' nothing can replace it between the check and the install.
+            Using installerStream As Stream = New FileStream(installerPath, FileMode.Open, FileAccess.Read, FileShare.Read)
                 Using sha As SHA256 = SHA256.Create()
                     ' BitConverter gives uppercase byte pairs joined by dashes. With the
                     ' dashes removed, the ordinal, case-sensitive comparison needs args(3) as
@@ -82,23 +84,23 @@ Module Program
                         Throw New InvalidDataException("El instalador fue modificado después de su descarga.")
                     End If
                 End Using
-            End Using
-            Dim installer As ProcessStartInfo = New ProcessStartInfo(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.System), "msiexec.exe"))
-            installer.UseShellExecute = True
-            ' The runas verb with shell execute asks for elevation; declining the prompt makes
-            ' Process.Start throw, and the outer handler reports it.
-            installer.Verb = "runas"
-            ' /norestart leaves any reboot to the user, who is told of it through exit code
-            ' 3010; the verbose log goes beside the installer.
-            installer.Arguments = "/i """ + installerPath + """ /passive /norestart ALLUSERS=1 TARGETDIR=""" + programFolder + """ /L*v """ + Path.Combine(Path.GetDirectoryName(installerPath), "actualizacion.log") + """"
-            Using installerProcess As Process = Process.Start(installer)
-                installerProcess.WaitForExit()
-                If installerProcess.ExitCode <> successExitCode AndAlso installerProcess.ExitCode <> restartRequiredExitCode Then
-                    Throw New IOException("El instalador terminó con el código " + installerProcess.ExitCode.ToString + ".")
-                End If
-                If installerProcess.ExitCode = restartRequiredExitCode Then
-                    MessageBox.Show("La actualización requiere reiniciar Windows.", "Actualizar SynoNor")
-                End If
+                Dim installer As ProcessStartInfo = New ProcessStartInfo(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.System), "msiexec.exe"))
+                installer.UseShellExecute = True
+                ' The runas verb with shell execute asks for elevation; declining the prompt makes
+                ' Process.Start throw, and the outer handler reports it.
+                installer.Verb = "runas"
+                ' /norestart leaves any reboot to the user, who is told of it through exit code
+                ' 3010; the verbose log goes beside the installer.
+                installer.Arguments = "/i """ + installerPath + """ /passive /norestart ALLUSERS=1 TARGETDIR=""" + programFolder + """ /L*v """ + Path.Combine(Path.GetDirectoryName(installerPath), "actualizacion.log") + """"
+                Using installerProcess As Process = Process.Start(installer)
+                    installerProcess.WaitForExit()
+                    If installerProcess.ExitCode <> successExitCode AndAlso installerProcess.ExitCode <> restartRequiredExitCode Then
+                        Throw New IOException("El instalador terminó con el código " + installerProcess.ExitCode.ToString + ".")
+                    End If
+                    If installerProcess.ExitCode = restartRequiredExitCode Then
+                        MessageBox.Show("La actualización requiere reiniciar Windows.", "Actualizar SynoNor")
+                    End If
+                End Using
             End Using
 
             ' After a successful install, the restart target becomes the installed copy; on
