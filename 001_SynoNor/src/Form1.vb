@@ -17,7 +17,7 @@ Public Class Form1
     Dim CarpetaBase As Boolean = False
     Dim esIncompleto As Boolean = False
     Dim conInternet As Boolean = True
-    Private p() As Process
+    Private procesos() As Process
     Dim esModulo As Boolean
     Dim modulo As String
     Dim moduloExe As String
@@ -66,7 +66,6 @@ Public Class Form1
     Dim shObj = CreateObject("Shell.Application") 'winzip with shell
     Dim DirPath As String = Space(255)
     Dim Result As Integer = GetSystemWow64Directory(DirPath, DirPath.Length) 'winzip
-    Dim DoubleBytes As Double
 
     Private Sub Form1_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         AjustarBarraInferior()
@@ -117,20 +116,15 @@ Public Class Form1
         Try
             Select Case BytesCaller
                 Case Is >= 1099511627776
-                    DoubleBytes = BytesCaller / 1099511627776
-                    Return FormatNumber(DoubleBytes, 2) & " TB"
+                    Return FormatNumber(BytesCaller / 1099511627776, 2) & " TB"
                 Case 1073741824 To 1099511627775
-                    DoubleBytes = BytesCaller / 1073741824
-                    Return FormatNumber(DoubleBytes, 2) & " GB"
+                    Return FormatNumber(BytesCaller / 1073741824, 2) & " GB"
                 Case 1048576 To 1073741823
-                    DoubleBytes = BytesCaller / 1048576
-                    Return FormatNumber(DoubleBytes, 2) & " MB"
+                    Return FormatNumber(BytesCaller / 1048576, 2) & " MB"
                 Case 1024 To 1048575
-                    DoubleBytes = BytesCaller / 1024
-                    Return FormatNumber(DoubleBytes, 2) & " KB"
+                    Return FormatNumber(BytesCaller / 1024, 2) & " KB"
                 Case 0 To 1023
-                    DoubleBytes = BytesCaller
-                    Return FormatNumber(DoubleBytes, 2) & " bytes"
+                    Return FormatNumber(BytesCaller, 2) & " bytes"
                 Case Else
                     Return ""
             End Select
@@ -448,8 +442,8 @@ Public Class Form1
     End Sub
 
     Private Function CheckIfRunning(ByVal proceso As String, ByVal numero As Integer) As Boolean
-        p = Process.GetProcessesByName(proceso)
-        If p.Length > numero Then
+        procesos = Process.GetProcessesByName(proceso)
+        If procesos.Length > numero Then
             Return True
         Else
             Return False
@@ -496,7 +490,7 @@ Public Class Form1
     Private Sub btnClose_Click(sender As Object, e As EventArgs) Handles btnClose.Click
         Me.Close()
     End Sub
-#Region "Email"
+#Region "Módulos"
     Private Sub descargaModulo()
         If operacionEnCurso OrElse bWorker.IsBusy Then Exit Sub
         operacionEnCurso = True
@@ -551,7 +545,7 @@ Public Class Form1
 
     Private Sub abreModulo(HVRmodulo)
         Try
-            NotifyIcon1.ShowBalloonTip(CInt("300"), "SynoNor", "Abriendo " & modulo, ToolTipIcon.Info)
+            NotifyIcon1.ShowBalloonTip(300, "SynoNor", "Abriendo " & modulo, ToolTipIcon.Info)
             Dim open As New Process
             open.StartInfo.FileName = HVRmodulo
             open.StartInfo.UseShellExecute = False
@@ -675,12 +669,12 @@ Public Class Form1
             Me.Hide()
             NotifyIcon1.Visible = True
             If contador = 1 Then
-                NotifyIcon1.ShowBalloonTip(CInt("300"), "Información", "La aplicación se está ejecutando en segundo plano", ToolTipIcon.Info)
+                NotifyIcon1.ShowBalloonTip(300, "Información", "La aplicación se está ejecutando en segundo plano", ToolTipIcon.Info)
             End If
         End If
     End Sub
     Private Sub Form1_Resize(sender As Object, e As EventArgs) Handles Me.Resize
-        If Me.WindowState.ToString = "Minimized" Then
+        If Me.WindowState = FormWindowState.Minimized Then
             Minimizar(btNroVeces)
             btNroVeces += 1
         End If
@@ -754,8 +748,8 @@ Public Class Form1
         Try
             Dim ipActual As String = Nothing
             If consultaIP IsNot Nothing Then ipActual = consultaIP.DireccionActual
-            Using especificacion = New ListaBlancaDialog(ipActual, New ListaBlancaServicio(), AddressOf ActualizarIPMenu)
-                especificacion.ShowDialog(Me)
+            Using dialogo = New ListaBlancaDialog(ipActual, New ListaBlancaServicio(), AddressOf ActualizarIPMenu)
+                dialogo.ShowDialog(Me)
             End Using
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Agregar IP a lista blanca", MessageBoxButtons.OK, MessageBoxIcon.Error)
