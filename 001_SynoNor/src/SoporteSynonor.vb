@@ -10,14 +10,14 @@ Friend Class SoporteSynonor
     ''' </summary>
     Friend Shared Function BuscarAnyDesk() As String
         Dim rutas As New List(Of String)()
-        Dim varios() As String = {
+        Dim carpetasProgramas() As String = {
             Environment.GetEnvironmentVariable("ProgramFiles(x86)"),
             Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
         }
-        For Each varia As String In varios
+        For Each carpeta As String In carpetasProgramas
             ' Unset variables are skipped, so on 32-bit Windows, which has no
             ' ProgramFiles(x86) variable, only the native folder is checked.
-            If Not String.IsNullOrEmpty(varia) Then rutas.Add(Path.Combine(Path.Combine(varia, "AnyDesk"), "AnyDesk.exe"))
+            If Not String.IsNullOrEmpty(carpeta) Then rutas.Add(Path.Combine(Path.Combine(carpeta, "AnyDesk"), "AnyDesk.exe"))
         Next
 
         Dim user As String = Environment.GetEnvironmentVariable("UserProfile")

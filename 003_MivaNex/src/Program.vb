@@ -8,7 +8,7 @@ Module Program
     ''' Time to wait for the calling process to exit, in milliseconds; 60000 ms is one minute
     ''' before the update is abandoned.
     ''' </summary>
-    Private Const forcedExitTimeout As Integer = 60000
+    Private Const parentExitTimeout As Integer = 60000
     Private Const successExitCode As Integer = 0
     ''' <summary>
     ''' An installer exit code that counts as success but needs a Windows restart; any code
@@ -46,7 +46,7 @@ Module Program
 
             If parentProcess IsNot Nothing Then
                 Using parentProcess
-                    If Not parentProcess.WaitForExit(forcedExitTimeout) Then
+                    If Not parentProcess.WaitForExit(parentExitTimeout) Then
                         Throw New IOException("SynoNor no se cerró. Intente actualizar nuevamente.")
                     End If
                 End Using
